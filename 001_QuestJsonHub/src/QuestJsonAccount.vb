@@ -3,7 +3,6 @@ Imports System.Text
 Imports System.Net.Http
 Imports System.Net
 Imports System.Threading.Tasks.Task
-Imports System.Text.UnicodeEncoding
 Imports System.Security.Principal
 Imports System.Net.Http.Headers
 
@@ -106,6 +105,7 @@ Public Class QuestJsonAccount
                 ' message has been acknowledged in this object's lifetime.
                 If mReceivingFacility = "" Then
                     LogFmt.LogInfo(log, "y3mzll", "Info", "Skiping printable files since no HL7 files were imported and receiving facility is unknown.")
+                    Return
                 End If
                 While True
                     LoopCounter += 1
@@ -319,7 +319,8 @@ Public Class QuestJsonAccount
                 Return New Tuple(Of Integer, Boolean)(0, False)
             End If
             infoRow("providerAcctId") = providerAcctId.Rval.GetKnownString
-            ' This is empty unless an HL7 message was handled earlier in this object's lifetime.
+            ' MSH-6 of an HL7 message handled earlier in this object's lifetime; without one the
+            ' printable files are skipped.
             infoRow("providerID") = mReceivingFacility
             infoRow("pdfPath") = PdfFullFileName
 
