@@ -36,6 +36,20 @@ Public Class JsonTests
         Assert.False(JSON.GetValueOf("a/b/c", d, JSONValue.JSONValueType.Number).Found)
         Assert.False(JSON.GetValueOf("a/x/c", d, JSONValue.JSONValueType.String).Found)
         Assert.False(JSON.GetValueOf("m", d, JSONValue.JSONValueType.Number).Found)
+        Assert.False(JSON.GetValueOf("n/x", d, JSONValue.JSONValueType.String).Found)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndWritesADecimalPointInACommaCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim d = JSON.DecodeFromStr("{""n"":2.5}")
+            Assert.Equal(2.5, d("n").GetKnownDouble)
+            Assert.Contains("""n"":2.5", JSON.EncodeToStr(d))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Theory>

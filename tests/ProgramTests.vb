@@ -91,19 +91,22 @@ Public Class ProgramTests
         QueueHl7("1.hl7", "CTRL1")
         QueueHl7("2.hl7", "CTRL2")
         Queue("CTRL1_ACCT7.pdf", "%PDF-1.4 result")
+        Queue("CTRL1_ACCT8.pdf", "%PDF-1.4 copy")
         Dim log = RunAgainstHub(False)
 
         Assert.Equal(2, Files("CwHl7Dir", "*.HL7").Length)
-        Dim pdf = Files("CwPdfDir", "*.PDF").Single
+        Dim rows = Files("CwPdfXmlDir", "*.XML").Select(Function(x)
+                                                           Dim index As New Data.DataSet
+                                                           index.ReadXml(x)
+                                                           Return index.Tables(0).Rows(0)
+                                                       End Function).OrderBy(Function(r) r("providerAcctId")).ToArray
+        Assert.Equal({"ACCT7", "ACCT8"}, rows.Select(Function(r) CStr(r("providerAcctId"))))
+        Assert.Equal(2, Files("CwPdfDir", "*.PDF").Length)
+        Dim pdf As String = rows(0)("pdfPath")
         Assert.Equal("%PDF-1.4 result", File.ReadAllText(pdf))
         Assert.StartsWith(Path.Combine(mWork, "CwPdfDir", Now.Year.ToString, Now.Month.ToString), pdf)
-        Dim index As New Data.DataSet
-        index.ReadXml(Files("CwPdfXmlDir", "*.XML").Single)
-        Dim row = index.Tables(0).Rows(0)
-        Assert.Equal("CLINIC9", row("providerID"))
-        Assert.Equal("CTRL1", row("messageControlId"))
-        Assert.Equal("ACCT7", row("providerAcctId"))
-        Assert.Equal(pdf, row("pdfPath"))
+        Assert.Equal("CLINIC9", rows(0)("providerID"))
+        Assert.Equal("CTRL1", rows(0)("messageControlId"))
         Assert.Empty(Directory.GetFiles(mQueue))
         Assert.Contains("2 HL7 messages were imported.", log)
         Assert.Contains("1 printable files were imported.", log)

@@ -53,7 +53,7 @@ Public Class QuestJsonAccount
     ''' <summary>
     ''' HL7 messages must be processed before printable files, because MakeHl7AckMessage sets the
     ''' receiving facility that the PDF index records. Any exception ends both loops for this
-    ''' account and goes only to the console, not to the log.
+    ''' account and goes to the console and the log.
     ''' </summary>
     Public Sub GetAndAckAllMessages(log As StreamWriter)
         Try
@@ -128,6 +128,7 @@ Public Class QuestJsonAccount
             End Using
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            LogFmt.LogInfo(log, "r7kx2d", "Error", ex.Message)
         End Try
     End Sub
 
@@ -292,8 +293,8 @@ Public Class QuestJsonAccount
             Dim PdfXmlSubDir As String = PdfDate.Year.ToString + PdfDate.Month.ToString + ChooseWeek(PdfDate)
             Dim PdfDirectory As String = CreatePdfDirectory(PdfDate)
             Dim PdfFullFileName As String = Path.Combine(PdfDirectory, newPdf)
-            ' The PDF and its index are written before the ack. If the ack fails, both are deleted
-            ' below.
+            ' The PDF and its index are written before the ack. If an id is missing or the ack fails,
+            ' what was written is deleted below.
             Using fs As FileStream = File.Create(PdfFullFileName)
                 fs.Write(pdfBytes, 0, pdfBytes.Length)
             End Using
@@ -310,12 +311,14 @@ Public Class QuestJsonAccount
             Dim msgControlId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/messageControlId", docu.GetKnownObjectAsDictionary, CType(0, ezjson.JSONValue.JSONValueType))
             If Not msgControlId.Found Then
                 LogFmt.LogInfo(log, "njjrsr", "Error", "Missing messageControlId")
+                File.Delete(PdfFullFileName)
                 Return New Tuple(Of Integer, Boolean)(0, False)
             End If
             infoRow("messageControlId") = msgControlId.Rval.GetKnownString
             Dim providerAcctId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/providerAcctId", docu.GetKnownObjectAsDictionary, CType(0, ezjson.JSONValue.JSONValueType))
             If Not providerAcctId.Found Then
                 LogFmt.LogInfo(log, "ra9rmn", "Error", "Missing providerAcctId")
+                File.Delete(PdfFullFileName)
                 Return New Tuple(Of Integer, Boolean)(0, False)
             End If
             infoRow("providerAcctId") = providerAcctId.Rval.GetKnownString
@@ -368,9 +371,8 @@ Public Class QuestJsonAccount
                 File.Delete(Path.Combine(mCwPdfXmlDir, AckXmlName))
                 Return New Tuple(Of Integer, Boolean)(0, False)
             End If
-            Return New Tuple(Of Integer, Boolean)(1, isMore)
         Next
-        Return New Tuple(Of Integer, Boolean)(0, False)
+        Return New Tuple(Of Integer, Boolean)(1, isMore)
     End Function
     ''' <summary>
     ''' Builds an HL7 commit-accept ack from the first line of the result. ReadLine ends at CR, LF

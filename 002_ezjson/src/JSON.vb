@@ -16,7 +16,7 @@ Public Class JSON
             End If
         Next
         Dim tFinalKeyID = tKeys.Length - 1
-        If tVal.GetKnownObjectAsDictionary.ContainsKey(tKeys(tFinalKeyID)) Then
+        If tVal.ValueType = JSONValue.JSONValueType.Object AndAlso tVal.GetKnownObjectAsDictionary.ContainsKey(tKeys(tFinalKeyID)) Then
             tVal = tVal.GetKnownObjectAsDictionary.Item(tKeys(tFinalKeyID))
             If tVal.ValueType = pJsonType Then
                 Return New JSONRval(tVal, True)

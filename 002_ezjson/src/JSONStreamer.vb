@@ -14,8 +14,7 @@ Public Class JSONStreamer
     Private Shared ReadOnly Formfeed As Char = ChrW(12)
     Private Shared ReadOnly Linefeed As Char = ChrW(10)
     ''' <summary>
-    ''' Character 11 is a vertical tab; EncodeString writes it as \n, so it reads back as a line
-    ''' feed.
+    ''' Character 11 is a vertical tab; EncodeString writes it as \u000b.
     ''' </summary>
     Private Shared ReadOnly NewLine As Char = ChrW(11)
     Private Shared ReadOnly CarriageReturn As Char = ChrW(13)
@@ -89,7 +88,7 @@ Public Class JSONStreamer
     End Function
     ''' <summary>
     ''' Each case appends a backslash (92) and then the escape letter: 116 is t, 110 is n, 102 is f,
-    ''' 114 is r.
+    ''' 114 is r. A vertical tab has no such letter and is written as \u000b.
     ''' </summary>
     Private Shared Sub addCtrlCharEncoding(chars As List(Of Char), c As Char)
         Select Case c
@@ -97,9 +96,11 @@ Public Class JSONStreamer
             Case Tab
                 chars.Add(ChrW(92))
                 chars.Add(ChrW(116))
-            Case Linefeed, NewLine
+            Case Linefeed
                 chars.Add(ChrW(92))
                 chars.Add(ChrW(110))
+            Case NewLine
+                chars.AddRange("\u000b".ToCharArray())
             Case Backslash
                 chars.Add(ChrW(92))
                 chars.Add(Backslash)
@@ -203,8 +204,8 @@ Public Class JSONStreamer
     End Function
 
     ''' <summary>
-    ''' Any failure, including malformed text such as 1-2 or running out of input, is swallowed and
-    ''' gives 0. Double.Parse uses the current culture, so how the period is read depends on it.
+    ''' Any failure, including malformed text such as 1-2 or running out of input, throws. The
+    ''' period is read as the decimal point whatever the current culture.
     ''' </summary>
     Public Shared Function ReadJSONNumber(pStream As StringReader) As Double
 
@@ -213,9 +214,9 @@ Public Class JSONStreamer
         Dim number As Double = 0
         Try
             myNumberText = ReadToEndOfDigits(pStream)
-            number = Double.Parse(myNumberText)
+            number = Double.Parse(myNumberText, Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
-
+            Throw New Exception("Unable to parse numeric value.", ex)
         End Try
 
         Return number

@@ -210,11 +210,11 @@ Public Class JSONValue
         Public Sub WriteJSON(pStream As System.IO.StreamWriter)
             ' Writing is refused when the number's text does not parse back into a Double.
             Try
-                Double.Parse(Value.ToString)
+                Double.Parse(Value.ToString(Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 Throw New Exception("Unable to parse numeric value.")
             End Try
-            pStream.Write(Value.ToString)
+            pStream.Write(Value.ToString(Globalization.CultureInfo.InvariantCulture))
         End Sub
     End Class
 

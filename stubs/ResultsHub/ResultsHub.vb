@@ -3,15 +3,16 @@
 ''' that server. It speaks only what QuestJsonAccount sends and reads, on 127.0.0.1:
 ''' POST /results hands out the first waiting message of the asked type, POST /ack takes it off the
 ''' queue. The queue is a folder: *.hl7 files (HL7 text) and *.pdf files named
-''' messageControlId_providerAcctId.pdf, served in file name order; an acknowledged file is removed.
+''' messageControlId_providerAcctId.pdf, served in file name order, the PDFs of one messageControlId
+''' as the documents of one result; an acknowledged file is removed.
 ''' Start: mono ResultsHub.exe port folder user password
 ''' </summary>
 Public Class ResultsHub
     Private ReadOnly mListener As New HttpListener
     Private ReadOnly mFolder As String
     Private ReadOnly mAuthorization As String
-    ''' <summary>The file handed out under each requestId.</summary>
-    Private ReadOnly mDelivered As New Dictionary(Of String, String)
+    ''' <summary>The files handed out under each requestId.</summary>
+    Private ReadOnly mDelivered As New Dictionary(Of String, String())
 
     Public Shared Sub Main(args As String())
         Dim hub As New ResultsHub(CInt(args(0)), args(1), args(2), args(3))
@@ -86,37 +87,52 @@ Public Class ResultsHub
             reply("results") = New ezjson.JSONValue()
             Return reply
         End If
-        mDelivered(requestId) = files(0)
-        Dim data As New ezjson.JSONValue(Convert.ToBase64String(File.ReadAllBytes(files(0))))
+        Dim batch As String() = {files(0)}
         Dim result As New Dictionary(Of String, ezjson.JSONValue)
         If ext = ".hl7" Then
             Dim msg As New Dictionary(Of String, ezjson.JSONValue)
             msg("controlId") = New ezjson.JSONValue(ControlId(files(0)))
-            msg("message") = data
+            msg("message") = New ezjson.JSONValue(Convert.ToBase64String(File.ReadAllBytes(files(0))))
             result("hl7Message") = New ezjson.JSONValue(msg)
         Else
-            Dim ids As String() = Path.GetFileNameWithoutExtension(files(0)).Split("_"c)
-            Dim info As New Dictionary(Of String, ezjson.JSONValue)
-            info("messageControlId") = New ezjson.JSONValue(ids(0))
-            info("providerAcctId") = New ezjson.JSONValue(ids(1))
-            Dim doc As New Dictionary(Of String, ezjson.JSONValue)
-            doc("documentData") = data
-            doc("resultInfo") = New ezjson.JSONValue(info)
-            result("documents") = New ezjson.JSONValue(New List(Of ezjson.JSONValue) From {New ezjson.JSONValue(doc)})
+            Dim prefix As String = Path.GetFileName(files(0)).Split("_"c)(0) & "_"
+            batch = Array.FindAll(files, Function(f) Path.GetFileName(f).StartsWith(prefix))
+            Dim docs As New List(Of ezjson.JSONValue)
+            For Each pdf As String In batch
+                Dim ids As String() = Path.GetFileNameWithoutExtension(pdf).Split("_"c)
+                Dim info As New Dictionary(Of String, ezjson.JSONValue)
+                info("messageControlId") = New ezjson.JSONValue(ids(0))
+                info("providerAcctId") = New ezjson.JSONValue(ids(1))
+                Dim doc As New Dictionary(Of String, ezjson.JSONValue)
+                doc("documentData") = New ezjson.JSONValue(Convert.ToBase64String(File.ReadAllBytes(pdf)))
+                doc("resultInfo") = New ezjson.JSONValue(info)
+                docs.Add(New ezjson.JSONValue(doc))
+            Next
+            result("documents") = New ezjson.JSONValue(docs)
         End If
+        mDelivered(requestId) = batch
         reply("results") = New ezjson.JSONValue(New List(Of ezjson.JSONValue) From {New ezjson.JSONValue(result)})
-        reply("isMore") = New ezjson.JSONValue(files.Length > 1)
+        reply("isMore") = New ezjson.JSONValue(files.Length > batch.Length)
         Return reply
     End Function
 
     ''' <summary>
-    ''' Null when the ack matches the file handed out under its requestId, which then leaves the
+    ''' Null when the ack matches a file handed out under its requestId, which then leaves the
     ''' queue; otherwise the reasons, and the file stays.
     ''' </summary>
     Private Function Ack(ext As String, req As Dictionary(Of String, ezjson.JSONValue)) As ezjson.JSONValue
         Dim requestId As String = req("requestId").GetKnownString
+        Dim batch As String() = Nothing
         Dim file As String = Nothing
-        If Not mDelivered.TryGetValue(requestId, file) OrElse Not file.EndsWith(ext) OrElse Not IO.File.Exists(file) Then
+        If mDelivered.TryGetValue(requestId, batch) Then file = batch(0)
+        If ext = ".pdf" AndAlso file IsNot Nothing Then
+            Dim params As New Dictionary(Of String, String)
+            For Each p As ezjson.JSONValue In req("requestParameters").GetKnownArrayAsList
+                params(p.GetKnownObjectAsDictionary("parameterName").GetKnownString) = p.GetKnownObjectAsDictionary("parameterValue").GetKnownString
+            Next
+            file = Array.Find(batch, Function(f) Path.GetFileName(f) = params("messageControlId") & "_" & params("providerAcctId") & ext)
+        End If
+        If file Is Nothing OrElse Not file.EndsWith(ext) OrElse Not IO.File.Exists(file) Then
             Return Reasons("No waiting message was handed out under requestId " & requestId & ".")
         End If
         Dim errors As New List(Of ezjson.JSONValue)
@@ -127,18 +143,9 @@ Public Class ResultsHub
             If Not Encoding.UTF8.GetString(Convert.FromBase64String(ackMsg("message").GetKnownString)).Contains("MSA|CA|" & id) Then
                 errors.Add(New ezjson.JSONValue("The ack holds no MSA|CA|" & id & "."))
             End If
-        Else
-            Dim ids As String() = Path.GetFileNameWithoutExtension(file).Split("_"c)
-            Dim params As New Dictionary(Of String, String)
-            For Each p As ezjson.JSONValue In req("requestParameters").GetKnownArrayAsList
-                params(p.GetKnownObjectAsDictionary("parameterName").GetKnownString) = p.GetKnownObjectAsDictionary("parameterValue").GetKnownString
-            Next
-            If Not params.ContainsKey("messageControlId") OrElse params("messageControlId") <> ids(0) Then errors.Add(New ezjson.JSONValue("messageControlId is not " & ids(0) & "."))
-            If Not params.ContainsKey("providerAcctId") OrElse params("providerAcctId") <> ids(1) Then errors.Add(New ezjson.JSONValue("providerAcctId is not " & ids(1) & "."))
         End If
         If errors.Count > 0 Then Return New ezjson.JSONValue(errors)
         IO.File.Delete(file)
-        mDelivered.Remove(requestId)
         Return New ezjson.JSONValue()
     End Function
 
