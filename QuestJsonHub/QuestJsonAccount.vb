@@ -139,7 +139,7 @@ Public Class QuestJsonAccount
     Private Function GetAndAckHL7Message(client As HttpClient, log As StreamWriter) As Tuple(Of Integer, Boolean)
         Dim request As Dictionary(Of String, ezjson.JSONValue) = MakeHl7ResultRequest()
         Dim resp As Dictionary(Of String, ezjson.JSONValue) = sendJsonHttpRestReq(request, mResultsUrl, client, log)
-        Dim ok As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, CType(6, ezjson.JSONValue.JSONValueType))
+        Dim ok As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
         If ok.Found Then
             'Since the above is not a typo, if there was a 
             'results key with an empty array as value then we assume this will happen alot since it is
@@ -148,7 +148,7 @@ Public Class QuestJsonAccount
             LogFmt.LogInfo(log, "ky0e95", "Info", "There are no HL7 messages to process.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim res As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, CType(2, ezjson.JSONValue.JSONValueType))
+        Dim res As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.Array)
         If Not res.Found Then
             LogFmt.LogInfo(log, "y2r1zk", "Error", "Return value did not contain results array.")
             Return New Tuple(Of Integer, Boolean)(0, False)
@@ -164,18 +164,18 @@ Public Class QuestJsonAccount
             LogFmt.LogInfo(log, "kyqusq", "Error", "Return value contained more than one result.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim reqId As ezjson.JSONRval = ezjson.JSON.GetValueOf("requestId", resp, CType(0, ezjson.JSONValue.JSONValueType))
+        Dim reqId As ezjson.JSONRval = ezjson.JSON.GetValueOf("requestId", resp, ezjson.JSONValue.JSONValueType.String)
         If Not reqId.Found Then
             LogFmt.LogInfo(log, "rmmwtc", "Error", "Return value did not contain a requestId.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim ism As ezjson.JSONRval = ezjson.JSON.GetValueOf("isMore", resp, CType(4, ezjson.JSONValue.JSONValueType))
+        Dim ism As ezjson.JSONRval = ezjson.JSON.GetValueOf("isMore", resp, ezjson.JSONValue.JSONValueType.true)
         Dim isMore As Boolean = False
         If ism.Found Then
             isMore = ism.Rval.GetKnownBoolean
         End If
         Dim msg As Dictionary(Of String, ezjson.JSONValue) = lstRes(0).GetKnownObjectAsDictionary
-        Dim HL7b64 As String = ezjson.JSON.GetValueOf("hl7Message/message", msg, CType(0, ezjson.JSONValue.JSONValueType)).Rval.GetKnownString
+        Dim HL7b64 As String = ezjson.JSON.GetValueOf("hl7Message/message", msg, ezjson.JSONValue.JSONValueType.String).Rval.GetKnownString
         ' Encoding.Default is the system ANSI code page on .NET Framework, so the bytes are read
         ' in that code page rather than as UTF-8.
         Dim HL7ResultString As String = Encoding.Default.GetString(Convert.FromBase64String(HL7b64))
@@ -193,7 +193,7 @@ Public Class QuestJsonAccount
             LogFmt.LogInfo(log, "oqzo9d", "HL7 Ack", "Message below")
             LogFmt.LogRawText(log, HL7Ack)
         End If
-        Dim controlId As ezjson.JSONRval = ezjson.JSON.GetValueOf("hl7Message/controlId", msg, CType(0, ezjson.JSONValue.JSONValueType))
+        Dim controlId As ezjson.JSONRval = ezjson.JSON.GetValueOf("hl7Message/controlId", msg, ezjson.JSONValue.JSONValueType.String)
         If Not controlId.Found Then
             LogFmt.LogInfo(log, "zluxaq", "Error", "Return message did not contain a controlId.")
             Return New Tuple(Of Integer, Boolean)(0, False)
@@ -204,9 +204,9 @@ Public Class QuestJsonAccount
         Dim ackMsg As Dictionary(Of String, ezjson.JSONValue) = makeJsonAckMsg(reqId.Rval.GetKnownString, controlId.Rval.GetKnownString, HL7Ack)
         writeStringToFile(HL7ResultString, NewHL7FileName)
         Dim ackresp As Dictionary(Of String, ezjson.JSONValue) = sendJsonHttpRestReq(ackMsg, mAckUrl, client, log)
-        ' The ack counts as accepted only when this key is found with this type code. Any other
+        ' The ack counts as accepted only when this key is found with a null value. Any other
         ' reply, including one without the key, is treated as a failure.
-        Dim errorCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("errorMessages", ackresp, CType(6, ezjson.JSONValue.JSONValueType))
+        Dim errorCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("errorMessages", ackresp, ezjson.JSONValue.JSONValueType.null)
         If Not errorCheck.Found Then
             LogFmt.LogInfo(log, "zf3kvo", "Ack Error", ezjson.JSON.EncodeToStr(ackresp))
             LogFmt.LogInfo(log, "jfy9ir", "File deleted HL7 below", NewHL7FileName)
@@ -224,12 +224,12 @@ Public Class QuestJsonAccount
     Private Function GetAndAckPrintableMessage(client As HttpClient, log As StreamWriter) As Tuple(Of Integer, Boolean)
         Dim request As Dictionary(Of String, ezjson.JSONValue) = MakePrintableResultRequest()
         Dim resp As Dictionary(Of String, ezjson.JSONValue) = sendJsonHttpRestReq(request, mResultsUrl, client, log)
-        Dim reqIdCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("requestId", resp, CType(0, ezjson.JSONValue.JSONValueType))
+        Dim reqIdCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("requestId", resp, ezjson.JSONValue.JSONValueType.String)
         If Not reqIdCheck.Found Then
             LogFmt.LogInfo(log, "k0l2nz", "Error", "Return value did not contain requestId.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim emptyresltsChk As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, CType(6, ezjson.JSONValue.JSONValueType))
+        Dim emptyresltsChk As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
         If emptyresltsChk.Found Then
             'Since the above is not a typo, if there was a 
             'results key with an empty array as value then we assume this will happen alot since it is
@@ -238,7 +238,7 @@ Public Class QuestJsonAccount
             LogFmt.LogInfo(log, "xg1s3r", "Info", "There are no printable files to process.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim resultsObj As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, CType(2, ezjson.JSONValue.JSONValueType))
+        Dim resultsObj As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.Array)
         If Not resultsObj.Found Then
             LogFmt.LogInfo(log, "fahobe", "Error", "Return value did not contain results array.")
             Return New Tuple(Of Integer, Boolean)(0, False)
@@ -255,14 +255,14 @@ Public Class QuestJsonAccount
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
 
-        Dim ism As ezjson.JSONRval = ezjson.JSON.GetValueOf("isMore", resp, CType(4, ezjson.JSONValue.JSONValueType))
+        Dim ism As ezjson.JSONRval = ezjson.JSON.GetValueOf("isMore", resp, ezjson.JSONValue.JSONValueType.true)
         Dim isMore As Boolean = False
         If ism.Found Then
             isMore = ism.Rval.GetKnownBoolean
         End If
 
         Dim msg As Dictionary(Of String, ezjson.JSONValue) = lstRes(0).GetKnownObjectAsDictionary
-        Dim docs As ezjson.JSONRval = ezjson.JSON.GetValueOf("documents", msg, CType(2, ezjson.JSONValue.JSONValueType))
+        Dim docs As ezjson.JSONRval = ezjson.JSON.GetValueOf("documents", msg, ezjson.JSONValue.JSONValueType.Array)
         If Not docs.Found Then
             LogFmt.LogInfo(log, "w60otz", "Error", "Return value did not contain results array.")
             Return New Tuple(Of Integer, Boolean)(0, False)
@@ -275,7 +275,7 @@ Public Class QuestJsonAccount
         End If
 
         For Each docu As ezjson.JSONValue In lstDocs
-            Dim doc As ezjson.JSONRval = ezjson.JSON.GetValueOf("documentData", docu.GetKnownObjectAsDictionary, CType(0, ezjson.JSONValue.JSONValueType))
+            Dim doc As ezjson.JSONRval = ezjson.JSON.GetValueOf("documentData", docu.GetKnownObjectAsDictionary, ezjson.JSONValue.JSONValueType.String)
             If Not doc.Found Then
                 LogFmt.LogInfo(log, "vth2pm", "Error", "Return value did not contain results array.")
                 Return New Tuple(Of Integer, Boolean)(0, False)
@@ -308,14 +308,14 @@ Public Class QuestJsonAccount
             infoTable.Columns.Add(New DataColumn("pdfPath"))
             Dim infoRow As DataRow = infoTable.NewRow()
             infoRow("arrivalDate") = Now.ToString
-            Dim msgControlId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/messageControlId", docu.GetKnownObjectAsDictionary, CType(0, ezjson.JSONValue.JSONValueType))
+            Dim msgControlId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/messageControlId", docu.GetKnownObjectAsDictionary, ezjson.JSONValue.JSONValueType.String)
             If Not msgControlId.Found Then
                 LogFmt.LogInfo(log, "njjrsr", "Error", "Missing messageControlId")
                 File.Delete(PdfFullFileName)
                 Return New Tuple(Of Integer, Boolean)(0, False)
             End If
             infoRow("messageControlId") = msgControlId.Rval.GetKnownString
-            Dim providerAcctId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/providerAcctId", docu.GetKnownObjectAsDictionary, CType(0, ezjson.JSONValue.JSONValueType))
+            Dim providerAcctId As ezjson.JSONRval = ezjson.JSON.GetValueOf("resultInfo/providerAcctId", docu.GetKnownObjectAsDictionary, ezjson.JSONValue.JSONValueType.String)
             If Not providerAcctId.Found Then
                 LogFmt.LogInfo(log, "ra9rmn", "Error", "Missing providerAcctId")
                 File.Delete(PdfFullFileName)
@@ -362,7 +362,7 @@ Public Class QuestJsonAccount
 
             'Send Ack to Quest
             Dim ackresp As Dictionary(Of String, ezjson.JSONValue) = sendJsonHttpRestReq(ackMsg, mAckUrl, client, log)
-            Dim errorCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("errorMessages", ackresp, CType(6, ezjson.JSONValue.JSONValueType))
+            Dim errorCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("errorMessages", ackresp, ezjson.JSONValue.JSONValueType.null)
             If Not errorCheck.Found Then
                 LogFmt.LogInfo(log, "xqgtuw", "Ack Error", ezjson.JSON.EncodeToStr(ackresp))
                 LogFmt.LogInfo(log, "tdv184", "File deleted", PdfFullFileName)
