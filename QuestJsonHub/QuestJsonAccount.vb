@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Text
 Imports System.Net.Http
 Imports System.Net
-Imports System.Threading.Tasks.Task
-Imports System.Security.Principal
 Imports System.Net.Http.Headers
 
 ''' <summary>
@@ -28,16 +26,16 @@ Public Class QuestJsonAccount
     ''' index 2 is MSH-3 (sending application) and index 9 is MSH-10 (control ID).
     ''' </summary>
     Private Shared mshSendingAppPos As Integer = 2
-    Private Shared mshSendingFacilityPos = 3
-    Private Shared mshReceivingAppPos = 4
-    Private Shared mshReceivingFacilityPos = 5
-    Private Shared mshControlIdPos = 9
+    Private Shared mshSendingFacilityPos As Integer = 3
+    Private Shared mshReceivingAppPos As Integer = 4
+    Private Shared mshReceivingFacilityPos As Integer = 5
+    Private Shared mshControlIdPos As Integer = 9
 
     ''' <summary>
     ''' The timeout arrives in whole seconds and is kept as a Double. sendJsonHttpRestReq turns it
     ''' into milliseconds. mReceivingFacility is not set here, so it starts as Nothing.
     ''' </summary>
-    Public Sub New(pResultsUrl As String, pAckUrl As String, pUser As String, pPassword As String, pCwHl7Dir As String, pCwPdfDir As String, pCwPdfXmlDir As String, pWriteLowLeverToLog As Boolean, pTimeoutinSeconds As Integer)
+    Public Sub New(pResultsUrl As String, pAckUrl As String, pUser As String, pPassword As String, pCwHl7Dir As String, pCwPdfDir As String, pCwPdfXmlDir As String, pWriteLowLevelToLog As Boolean, pTimeoutinSeconds As Integer)
         mResultsUrl = pResultsUrl
         mAckUrl = pAckUrl
         mUser = pUser
@@ -45,7 +43,7 @@ Public Class QuestJsonAccount
         mCwHl7Dir = pCwHl7Dir
         mCwPdfDir = pCwPdfDir
         mCwPdfXmlDir = pCwPdfXmlDir
-        mWriteLowLevelToLog = pWriteLowLeverToLog
+        mWriteLowLevelToLog = pWriteLowLevelToLog
         mTimeoutinSeconds = pTimeoutinSeconds
     End Sub
 
@@ -229,8 +227,8 @@ Public Class QuestJsonAccount
             LogFmt.LogInfo(log, "k0l2nz", "Error", "Return value did not contain requestId.")
             Return New Tuple(Of Integer, Boolean)(0, False)
         End If
-        Dim emptyresltsChk As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
-        If emptyresltsChk.Found Then
+        Dim emptyResultsCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
+        If emptyResultsCheck.Found Then
             'Since the above is not a typo, if there was a 
             'results key with an empty array as value then we assume this will happen alot since it is
             'a message pool and returning messages re-queues them for the next person.
