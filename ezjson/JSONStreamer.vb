@@ -7,29 +7,26 @@ Imports System.IO
 ''' Writes indented JSON through a StreamWriter. The root must always be an object.
 ''' </summary>
 Public Class JSONStreamer
-    Private Shared ReadOnly Backslash As Char = "\".ToCharArray()(0)
-    Private Shared ReadOnly Quote As Char = """".ToCharArray()(0)
-    Private Shared ReadOnly Forwardslash As Char = "/".ToCharArray()(0)
+    Private Shared ReadOnly Backslash As Char = "\"c
+    Private Shared ReadOnly Quote As Char = """"c
+    Private Shared ReadOnly Forwardslash As Char = "/"c
     Private Shared ReadOnly Backspace As Char = ChrW(8)
     Private Shared ReadOnly Formfeed As Char = ChrW(12)
     Private Shared ReadOnly Linefeed As Char = ChrW(10)
-    ''' <summary>
-    ''' Character 11 is a vertical tab; EncodeString writes it as \u000b.
-    ''' </summary>
-    Private Shared ReadOnly NewLine As Char = ChrW(11)
+    Private Shared ReadOnly VerticalTab As Char = ChrW(11)
     Private Shared ReadOnly CarriageReturn As Char = ChrW(13)
     Private Shared ReadOnly Tab As Char = ChrW(9)
-    Private Shared ReadOnly OpenCBracket As Char = "{".ToCharArray()(0)
-    Private Shared ReadOnly CloseCBracket As Char = "}".ToCharArray()(0)
-    Private Shared ReadOnly OpenSqBracket As Char = "[".ToCharArray()(0)
-    Private Shared ReadOnly CloseSqBracket As Char = "]".ToCharArray()(0)
-    Private Shared ReadOnly Colen As Char = ":".ToCharArray()(0)
-    Private Shared ReadOnly Comma As Char = ",".ToCharArray()(0)
+    Private Shared ReadOnly OpenCBracket As Char = "{"c
+    Private Shared ReadOnly CloseCBracket As Char = "}"c
+    Private Shared ReadOnly OpenSqBracket As Char = "["c
+    Private Shared ReadOnly CloseSqBracket As Char = "]"c
+    Private Shared ReadOnly Colon As Char = ":"c
+    Private Shared ReadOnly Comma As Char = ","c
     Private Shared ReadOnly cFalse As Char() = "false".ToCharArray()
     Private Shared ReadOnly cTrue As Char() = "true".ToCharArray()
     Private Shared ReadOnly cNull As Char() = "null".ToCharArray()
-    Private Shared ReadOnly cPeriod As Char = ".".ToCharArray()(0)
-    Private Shared ReadOnly cE As Char = "e".ToCharArray()(0)
+    Private Shared ReadOnly cPeriod As Char = "."c
+    Private Shared ReadOnly cE As Char = "e"c
     ''' <summary>
     ''' Escaped on top of everything Char.IsControl reports, so forward slash comes out as \/.
     ''' </summary>
@@ -37,7 +34,7 @@ Public Class JSONStreamer
     ''' <summary>
     ''' Includes the period, so a number such as .5 is accepted.
     ''' </summary>
-    Private Shared ReadOnly PossibleValueStartingChars As Char() = {Quote, OpenCBracket, OpenSqBracket, cTrue(0), cFalse(0), cNull(0), "-".ToCharArray()(0), "0".ToCharArray()(0), "1".ToCharArray()(0), "2".ToCharArray()(0), "3".ToCharArray()(0), "4".ToCharArray()(0), "5".ToCharArray()(0), "6".ToCharArray()(0), "7".ToCharArray()(0), "8".ToCharArray()(0), "9".ToCharArray()(0), cPeriod}
+    Private Shared ReadOnly PossibleValueStartingChars As Char() = {Quote, OpenCBracket, OpenSqBracket, cTrue(0), cFalse(0), cNull(0), "-"c, "0"c, "1"c, "2"c, "3"c, "4"c, "5"c, "6"c, "7"c, "8"c, "9"c, cPeriod}
 
     Public Sub New()
 
@@ -87,35 +84,35 @@ Public Class JSONStreamer
         Return New String(escapedString.ToArray)
     End Function
     ''' <summary>
-    ''' Each case appends a backslash (92) and then the escape letter: 116 is t, 110 is n, 102 is f,
-    ''' 114 is r. A vertical tab has no such letter and is written as \u000b.
+    ''' Each case appends a backslash and then the escape letter. A vertical tab has no such letter
+    ''' and is written as \u000b.
     ''' </summary>
     Private Shared Sub addCtrlCharEncoding(chars As List(Of Char), c As Char)
         Select Case c
 
             Case Tab
-                chars.Add(ChrW(92))
-                chars.Add(ChrW(116))
+                chars.Add(Backslash)
+                chars.Add("t"c)
             Case Linefeed
-                chars.Add(ChrW(92))
-                chars.Add(ChrW(110))
-            Case NewLine
+                chars.Add(Backslash)
+                chars.Add("n"c)
+            Case VerticalTab
                 chars.AddRange("\u000b".ToCharArray())
             Case Backslash
-                chars.Add(ChrW(92))
+                chars.Add(Backslash)
                 chars.Add(Backslash)
             Case Quote
-                chars.Add(ChrW(92))
+                chars.Add(Backslash)
                 chars.Add(Quote)
             Case Forwardslash
-                chars.Add(ChrW(92))
+                chars.Add(Backslash)
                 chars.Add(Forwardslash)
             Case Formfeed
-                chars.Add(ChrW(92))
-                chars.Add(ChrW(102))
+                chars.Add(Backslash)
+                chars.Add("f"c)
             Case CarriageReturn
-                chars.Add(ChrW(92))
-                chars.Add(ChrW(114))
+                chars.Add(Backslash)
+                chars.Add("r"c)
         End Select
     End Sub
     Public Shared Function isControlChar(myChar As Char) As Boolean
@@ -252,7 +249,7 @@ Public Class JSONStreamer
         End If
         While True
             Dim nextKey As String = ReadJSONString(pStream).GetKnownString
-            SkipWhiteSpaceTo(pStream, Colen)
+            SkipWhiteSpaceTo(pStream, Colon)
             pStream.Read()
             Dim newValue As JSONValue = ReadJSONValue(pStream)
             ' Dictionary.Add throws on a repeated key, so a duplicate key fails the whole parse.
@@ -295,17 +292,17 @@ Public Class JSONStreamer
                 Return ReadJSONArray(pStream)
             ' Literals are matched letter by letter, and a mismatch or end of input throws.
             ' Nothing after the last letter is examined here.
-            Case "t".ToCharArray()(0)
+            Case "t"c
 
                 Return ReadJSONTrue(pStream)
-            Case "f".ToCharArray()(0)
+            Case "f"c
 
                 Return ReadJSONFalse(pStream)
-            Case "n".ToCharArray()(0)
+            Case "n"c
 
                 Return ReadJSONNull(pStream)
             Case Else
-                If Char.IsDigit(nextchar) OrElse nextchar = "-".ToCharArray()(0) OrElse nextchar = ".".ToCharArray()(0) Then
+                If Char.IsDigit(nextchar) OrElse nextchar = "-"c OrElse nextchar = "."c Then
                     Return New JSONValue(ReadJSONNumber(pStream))
                 Else
                     Throw New Exception("Unexpected character: " & nextchar.ToString)
@@ -397,7 +394,7 @@ Public Class JSONStreamer
         While pStream.Peek >= 0
             Dim c As Char = ChrW(pStream.Read())
             Dim isSkip As Boolean = False ' this was added to handle blank or "not visible" chars, if it is then don't add it to the string
-            If isSkiipChar(c) Then isSkip = True
+            If isSkipChar(c) Then isSkip = True
             If i = 0 Then
                 If c = Quote Then
                     ' ignore.. This is just the opening quote
@@ -410,25 +407,25 @@ Public Class JSONStreamer
                     ' \n, \t and \r decode to their characters, while \f and \b decode but are
                     ' dropped. \\, \" and \/ fall through unchanged and are kept as themselves.
                     Select Case c
-                        Case "u".ToCharArray()(0)
+                        Case "u"c
                             c = decodeEscapedUnicodeChar(pStream)
                             control = True
-                            If isSkiipChar(c) Then isSkip = True
+                            If isSkipChar(c) Then isSkip = True
                             Exit Select
-                        Case "n".ToCharArray()(0)
+                        Case "n"c
                             c = Linefeed
                             Exit Select
-                        Case "t".ToCharArray()(0)
+                        Case "t"c
                             c = Tab
                             Exit Select
-                        Case "r".ToCharArray()(0)
+                        Case "r"c
                             c = CarriageReturn
                             Exit Select
-                        Case "f".ToCharArray()(0)
+                        Case "f"c
                             isSkip = True
                             c = Formfeed
                             Exit Select
-                        Case "b".ToCharArray()(0)
+                        Case "b"c
                             isSkip = True
                             c = Backspace
                             Exit Select
@@ -455,7 +452,7 @@ Public Class JSONStreamer
         Throw New Exception("End of file reached.")
     End Function
 
-    Private Function isSkiipChar(c As Char) As Boolean
+    Private Function isSkipChar(c As Char) As Boolean
 
         Return Char.IsControl(c) AndAlso c <> CarriageReturn AndAlso c <> Linefeed AndAlso c <> Tab
     End Function
