@@ -5,9 +5,9 @@ Public Class JSON
     ''' have type pJsonType. For "a/b/c", a and b must be nested objects and c is looked up in b. A
     ''' missing key or a type mismatch gives Found = False rather than an exception.
     ''' </summary>
-    Public Shared Function GetValueOf(pPath As String, JSONRval As Dictionary(Of String, JSONValue), pJsonType As JSONValue.JSONValueType) As JSONRval
+    Public Shared Function GetValueOf(pPath As String, pDictionary As Dictionary(Of String, JSONValue), pJsonType As JSONValue.JSONValueType) As JSONRval
         Dim tKeys = pPath.Split("/")
-        Dim tVal As JSONValue = New JSONValue(JSONRval)
+        Dim tVal As JSONValue = New JSONValue(pDictionary)
         For tKeyID As Integer = 0 To tKeys.Length - 2
             If tVal.ValueType = JSONValue.JSONValueType.Object AndAlso tVal.GetKnownObjectAsDictionary.ContainsKey(tKeys(tKeyID)) Then
                 tVal = tVal.GetKnownObjectAsDictionary.Item(tKeys(tKeyID))

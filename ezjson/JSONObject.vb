@@ -70,15 +70,11 @@ Public Class JSONObject
     End Sub
 
     Public Overrides Function ToString() As String
-        Dim sJson As String = ""
         Dim jS As New JSONStreamer()
-        sJson = jS.WriteJSONData(Me)
-        Return sJson
+        Return jS.WriteJSONData(Me)
     End Function
     Public Shared Function Parse(s As String) As JSONObject
-        Dim obj As JSONObject = Nothing
         Dim jS As New JSONStreamer()
-        obj = New JSONObject(jS.ReadJSONData(s))
-        Return obj
+        Return New JSONObject(jS.ReadJSONData(s))
     End Function
 End Class

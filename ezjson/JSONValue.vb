@@ -48,8 +48,7 @@ Public Class JSONValue
                 tStream.Flush()
                 tMemStream.Position = 0
                 Using tReader As New System.IO.StreamReader(tMemStream)
-                    Dim tStr As String = tReader.ReadToEnd
-                    Return tStr
+                    Return tReader.ReadToEnd
                 End Using
             End Using
         End Using
