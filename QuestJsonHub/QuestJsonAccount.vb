@@ -137,8 +137,8 @@ Public Class QuestJsonAccount
     Private Function GetAndAckHL7Message(client As HttpClient, log As StreamWriter) As Tuple(Of Integer, Boolean)
         Dim request As Dictionary(Of String, ezjson.JSONValue) = MakeHl7ResultRequest()
         Dim resp As Dictionary(Of String, ezjson.JSONValue) = sendJsonHttpRestReq(request, mResultsUrl, client, log)
-        Dim ok As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
-        If ok.Found Then
+        Dim emptyResultsCheck As ezjson.JSONRval = ezjson.JSON.GetValueOf("results", resp, ezjson.JSONValue.JSONValueType.null)
+        If emptyResultsCheck.Found Then
             'Since the above is not a typo, if there was a 
             'results key with an empty array as value then we assume this will happen alot since it is
             'a message pool and returning messages re-queues them for the next person.
